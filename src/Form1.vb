@@ -206,16 +206,16 @@ Partial Public Class Form1
 
         ' You have 4 acounts for register
         ' The username are "101", "102", "103", "104"
-        ' The password are "password" for all these 4 accounts
+        ' The password is the UserPassword setting ("password" unless app.config sets another) for all these 4 accounts
 
         ' Add Info for User 101 --->
-        env.ProxySetUserInfo(0, "101", "password", 0, 0, "", "", "", 0, "", 0, "", "")
+        env.ProxySetUserInfo(0, "101", My.Settings.UserPassword, 0, 0, "", "", "", 0, "", 0, "", "")
         ' Add Info for User 102 --->
-        env.ProxySetUserInfo(0, "102", "password", 0, 0, "", "", "", 0, "", 0, "", "")
+        env.ProxySetUserInfo(0, "102", My.Settings.UserPassword, 0, 0, "", "", "", 0, "", 0, "", "")
         ' Add Info for User 103 --->
-        env.ProxySetUserInfo(0, "103", "password", 0, 0, "", "", "", 0, "", 0, "", "")
+        env.ProxySetUserInfo(0, "103", My.Settings.UserPassword, 0, 0, "", "", "", 0, "", 0, "", "")
         ' Add Info for User 104 --->
-        env.ProxySetUserInfo(0, "104", "password", 0, 0, "", "", "", 0, "", 0, "", "")
+        env.ProxySetUserInfo(0, "104", My.Settings.UserPassword, 0, 0, "", "", "", 0, "", 0, "", "")
     End Sub
 
     ''' <summary>

@@ -22,12 +22,21 @@ Public Class Form1Tests
         Assert.All(Boxes, Sub(name) Assert.False(form.Controls(name).Enabled, name))
     End Sub
 
+    ' The accounts' password is the UserPassword setting, as app.config can set it.
     <Fact>
     Public Sub StartServerChallengesARegisterAndEnablesTheBoxes()
-        StartServer()
-        Using phone As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
-            Assert.StartsWith("SIP/2.0 401 Unauthorized", Register(phone, "101", 3600, ""))
-        End Using
+        Dim settings As Configuration.ApplicationSettingsBase = CType(GetType(Form1).Assembly.GetType("VBSIPRegisterServer.My.MySettings").GetProperty("Default").GetValue(Nothing), Configuration.ApplicationSettingsBase)
+        settings("UserPassword") = "changed"
+        Try
+            StartServer()
+            Using phone As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+                Assert.StartsWith("SIP/2.0 401 Unauthorized", Register(phone, "101", 3600, ""))
+                Assert.StartsWith("SIP/2.0 403 Forbidden", RegisterWithPassword(phone, "101", "password", 3600))
+                Assert.StartsWith("SIP/2.0 200 OK", RegisterWithPassword(phone, "101", "changed", 3600))
+            End Using
+        Finally
+            settings.Reload()
+        End Try
         Assert.All(Boxes, Sub(name) Assert.True(form.Controls(name).Enabled, name))
         Assert.False(form.Controls("btnStartServer").Enabled)
     End Sub

@@ -38,6 +38,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("password")> _
+        Public ReadOnly Property UserPassword() As String
+            Get
+                Return CType(Me("UserPassword"), String)
+            End Get
+        End Property
     End Class
 
     <Global.Microsoft.VisualBasic.HideModuleNameAttribute(), _
