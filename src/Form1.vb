@@ -116,7 +116,7 @@ Partial Public Class Form1
         env.CFG_SetValue("gtsrv.sip.rtpstartrange", "8400")             ' Set the start port for RTP channel to communicate with the endpoint which registered to this server
         env.CFG_SetValue("gtsrv.sip.rtpendrange", "8800")               ' Set the end port
         env.CFG_SetValue("gtsrv.log.level", "4")                        ' Set the Log Level, if you want to enable log, set this value to be greater than 0. From 1 to 5, 5 is the most detail level shows the details about SIP Messages.
-        env.CFG_SetValue("gtsrv.log.filename", Application.StartupPath + "\\VBSIPRegServer-log.txt")      ' Set the log file location, hear is the same to your application directory.
+        env.CFG_SetValue("gtsrv.log.filename", Application.StartupPath + "\VBSIPRegServer-log.txt")      ' Set the log file location, hear is the same to your application directory.
 
         ' System now can register 4 phone extension(endpoint) to this server. These extensions are something like SIP boards on a FXS/FXO/IP-PBX system.
         ' These extensions will be numbered start from 0 by the SDK.
