@@ -3,7 +3,7 @@ Partial Class Form1
     ''' <summary>
     ''' Required designer variable.
     ''' </summary>
-    Private components As System.ComponentModel.IContainer = Nothing
+    Private components As System.ComponentModel.IContainer
 
     ''' <summary>
     ''' Clean up any resources being used.

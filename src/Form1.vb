@@ -138,7 +138,7 @@ Partial Public Class Form1
         ' Server settings are all written before StartServer. The proxy-site settings below are
         ' written after it and before InitProxySites. A failed start is only reported and the
         ' setup continues.
-        If (env.StartServer()) = False Then
+        If Not env.StartServer() Then
             MessageBox.Show("StartServer failed! Please make sure the SIP port is not being using by another application.")
         End If
 
@@ -178,8 +178,8 @@ Partial Public Class Form1
                                                         ' If the application is deployed in a private network behind a firewall, calling GT_STUN will provide an accurate
                                                         ' public IP for the client to access this server.
         myip = myip + GTAPIASM.GTAPIEnv.GetLocalIP(0) + ";" ' Get the local IP of this server (the first IP on this server)
-        myip = (myip + "sipdomain.example") ' If you have a domain name which points to the public IP of this server, then you can put the domain here. The clients can make call to
-                                            ' 1001 or another_site_name at that domain when the other_sitename set domain in the site config as that domain.
+        myip = myip + "sipdomain.example" ' If you have a domain name which points to the public IP of this server, then you can put the domain here. The clients can make call to
+                                          ' 1001 or another_site_name at that domain when the other_sitename set domain in the site config as that domain.
         env.CFG_SetValue("gtsrv.sip.proxy.site1.domain", myip) ' The config key gtsrv.sip.proxy.site1.domain will be used to setup the URI Domain of the extensions registered on this SIP server.
                                                                ' The extensions regsitered on this server will use the information from this config to register as 1001@xxx where the @xxx is the
                                                                ' domain configured in this config key. By default, the xxx is the IP address of this server
